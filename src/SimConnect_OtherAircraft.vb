@@ -1,0 +1,72 @@
+Imports System
+
+
+
+Imports Microsoft.FlightSimulator.SimConnect
+
+
+''' <summary>
+''' Data-definition registration and requests for aircraft objects.
+''' </summary>
+Public Class SimConnect_OtherAircraft
+
+    ''' <summary>
+    ''' AddToDataDefinition appends entries in call order. RegisterDataDefineStruct must come after
+    ''' all adds for that ID, so the struct maps onto the finished definition.
+    ''' </summary>
+    Friend Sub RegisterDataDefinitions(ByVal fsx_simconnect As SimConnect)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "Feet", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "Feet", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "Feet", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        ' INT32 here lines up with the 4-byte marshaled LAC_simonground Boolean.
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "", SIMCONNECT_DATATYPE.INT32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", Nothing, SIMCONNECT_DATATYPE.STRING32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", Nothing, SIMCONNECT_DATATYPE.STRING32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", Nothing, SIMCONNECT_DATATYPE.STRING32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "", SIMCONNECT_DATATYPE.FLOAT32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocalAircraftConfig, "", "", SIMCONNECT_DATATYPE.INT32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        ' This registers only LocalAircraftConfig. The rotation definitions below get no struct
+        ' here.
+        fsx_simconnect.RegisterDataDefineStruct(Of SimConnectStructs.AircraftConfiguration)(SimConnectEnums.DEFINITIONS.LocalAircraftConfig)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.RotationX, "", "", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.RotationY, "", "", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.RotationZ, "", "", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+    End Sub
+
+    Friend Sub RequestAircraftData(ByVal fsx_simconnect As SimConnect)
+
+
+
+
+        Try
+            ' &HC350 is 50,000 metres. Every aircraft within that radius of the user aircraft
+            ' returns data tagged REQUEST_AIRCRAFT.
+            fsx_simconnect.RequestDataOnSimObjectType(SimConnectEnums.DATA_REQUESTS.REQUEST_AIRCRAFT, SimConnectEnums.DEFINITIONS.LocalAircraftConfig, &HC350, SIMCONNECT_SIMOBJECT_TYPE.AIRCRAFT)
+        Catch ex As Exception
+            ' Only exceptions whose message contains "assembly" in any case raise a message. All
+            ' other exceptions are caught and dropped silently.
+            If InStr(ex.Message, "assembly", CompareMethod.Text) > 0 Then
+
+                RaiseEvent sendData("Please delete your ""SimConnect.dll"" file and restart the application")
+                If fsx_simconnect IsNot Nothing Then
+                    fsx_simconnect = Nothing
+                End If
+                Return
+            End If
+        End Try
+
+
+    End Sub
+
+  
+    ''' <summary>
+    ''' Carries user-facing status text to whoever handles the event.
+    ''' </summary>
+    Event sendData(ByVal value As String)
+
+
+End Class
