@@ -69,7 +69,7 @@ Public Class SimConnect_Main
     ''' </summary>
     Private CurrentThermalID As Integer = -1
     ''' <summary>
-    ''' Last CONTROLS_OUT sample. Until one arrives every deflection is zero, so the SendRotation
+    ''' Last REQUEST_CONTROLS sample. Until one arrives every deflection is zero, so the SendRotation
     ''' methods send unconditionally.
     ''' </summary>
     Private defaultAircraftControlsStruct As ControlDeflectionData
@@ -477,7 +477,7 @@ Public Class SimConnect_Main
     Private Sub Recieve_DataRequests(ByVal sender As Microsoft.FlightSimulator.SimConnect.SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA)
         Dim simStruct As AircraftStateData
         Select Case data.dwRequestID
-            Case DATA_REQUESTS.REQUEST_OWNSHIP
+            Case DATA_REQUESTS.REQUEST_GENERAL
                 simStruct = CType(data.dwData(0), AircraftStateData)
                 RaiseEvent sendGeneralData(simStruct)
                 ' The first ownship sample with a title also marks the session connected, in case
@@ -503,7 +503,7 @@ Public Class SimConnect_Main
                 RaiseEvent sendCommsData(struct9)
 
 
-            Case DATA_REQUESTS.CONTROLS_OUT
+            Case DATA_REQUESTS.REQUEST_CONTROLS
                 defaultAircraftControlsStruct = CType(data.dwData(0), ControlDeflectionData)
 
 
