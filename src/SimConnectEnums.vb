@@ -75,7 +75,8 @@ Public Class SimConnectEnums
     End Enum
 
     Enum GENERAL_EVENTS
-        KEY_REFRESH_SCENERY
+        ' Past the last EVENT_ID, so it shares no client event ID with AIRCRAFT_EVENTS.
+        KEY_REFRESH_SCENERY = 35
 
     End Enum
 

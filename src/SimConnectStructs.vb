@@ -230,7 +230,7 @@ Public Class SimConnectStructs
          Public ATCMODEL As String
         Public SimOnGround As Boolean
         Public GroundVelocity As Single
-        Public SurfaceType As Byte
+        Public SurfaceType As Integer
         Public SlewActive As Boolean
         Public EngineType As Integer
         Public EngineNumber As Integer
@@ -353,9 +353,9 @@ Public Class SimConnectStructs
 
         Public com2transmit As Boolean
 
-        Public com1status As Byte
+        Public com1status As Integer
 
-        Public com2status As Byte
+        Public com2status As Integer
 
     End Structure
     ''' <summary>

@@ -37,10 +37,10 @@ Public Class SimConnect_BaseData
         sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE LATITUDE", "degrees", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
         sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE LONGITUDE", "degrees", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
         sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE ALTITUDE", "feet", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
-        sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE PITCH DEGREES", "degrees", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
-        sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "VERTICAL SPEED", "feet/minute", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
-        sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE BANK DEGREES", "degrees", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
         sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE HEADING DEGREES TRUE", "degrees", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
+        sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "VERTICAL SPEED", "feet/minute", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
+        sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE PITCH DEGREES", "degrees", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
+        sCon.AddToDataDefinition(SimConnectEnums.DEFINITIONS.LocationStuct, "PLANE BANK DEGREES", "degrees", Microsoft.FlightSimulator.SimConnect.SIMCONNECT_DATATYPE.FLOAT64, 0.0, Microsoft.FlightSimulator.SimConnect.SimConnect.SIMCONNECT_UNUSED)
         sCon.RegisterDataDefineStruct(Of SimConnectStructs.LocationStruct)(SimConnectEnums.DEFINITIONS.LocationStuct)
 
         ' Maps the simulator's Pause event to a client event so it can be delivered to this client

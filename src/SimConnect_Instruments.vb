@@ -23,10 +23,10 @@ Public Class SimConnect_Instruments
         ' field.
         simConnection.RegisterDataDefineStruct(Of SimConnectStructs.FlightDynamicsData)(SimConnectEnums.DEFINITIONS.FlightDynamics)
 
-        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "ALERON", "percent", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
-        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "ELEVATOR", "percent", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
-        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "RUDDER", "percent", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
-        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "BRAKE INDICATOR", "percent", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
+        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "AILERON RIGHT DEFLECTION", "radians", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
+        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "AILERON LEFT DEFLECTION", "radians", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
+        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "RUDDER DEFLECTION", "radians", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
+        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.ControlDeflection, "ELEVATOR DEFLECTION", "radians", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
         simConnection.RegisterDataDefineStruct(Of SimConnectStructs.ControlDeflectionData)(SimConnectEnums.DEFINITIONS.ControlDeflection)
     End Sub
 

@@ -89,7 +89,7 @@ Public Class SimConnect_Main
 #Region "Client specific code for the timer"
 
     Private Sub mTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mTimer.Tick
-
+        Recieve()
 
     End Sub
 #End Region
@@ -231,13 +231,13 @@ Public Class SimConnect_Main
 
         AddHandler fsx_simconnect.OnRecvAssignedObjectId, New Microsoft.FlightSimulator.SimConnect.SimConnect.RecvAssignedObjectIdEventHandler(AddressOf Recieve_AssignedObjectId)
         ' configure P3Dv1 DWC, dejawind and PWS interfaces
-        fsx_simconnect.MapClientDataNameToID("", CLIENT_DATA_IDS.DWCWINDDIR)
+        fsx_simconnect.MapClientDataNameToID("DWCWINDDIR", CLIENT_DATA_IDS.DWCWINDDIR)
         ' Each area is 4 bytes, the size of one Integer. READ_ONLY lets only this client, its
         ' creator, write to it.
         fsx_simconnect.CreateClientData(CLIENT_DATA_IDS.DWCWINDDIR, 4, SIMCONNECT_CREATE_CLIENT_DATA_FLAG.READ_ONLY)
-        fsx_simconnect.MapClientDataNameToID("", CLIENT_DATA_IDS.DWCWINDSPEED)
+        fsx_simconnect.MapClientDataNameToID("DWCWINDSPEED", CLIENT_DATA_IDS.DWCWINDSPEED)
         fsx_simconnect.CreateClientData(CLIENT_DATA_IDS.DWCWINDSPEED, 4, SIMCONNECT_CREATE_CLIENT_DATA_FLAG.READ_ONLY)
-        fsx_simconnect.MapClientDataNameToID("", CLIENT_DATA_IDS.PREDICTIVEWINDSHEAR)
+        fsx_simconnect.MapClientDataNameToID("PREDICTIVEWINDSHEAR", CLIENT_DATA_IDS.PREDICTIVEWINDSHEAR)
         fsx_simconnect.CreateClientData(CLIENT_DATA_IDS.PREDICTIVEWINDSHEAR, 4, SIMCONNECT_CREATE_CLIENT_DATA_FLAG.READ_ONLY)
         ' Each definition describes one 4-byte value. SendExternalData pairs them with the areas
         ' above in this order, so a change here must be matched there.
@@ -249,6 +249,10 @@ Public Class SimConnect_Main
     Private Sub MapEvents()
         If Not fsx_simconnect Is Nothing Then
             fsx_simconnect.MapClientEventToSimEvent(GENERAL_EVENTS.KEY_REFRESH_SCENERY, "REFRESH_SCENERY")
+            fsx_simconnect.MapClientEventToSimEvent(EVENT_ID.EVENT_TIME_YEAR_SET, "ZULU_YEAR_SET")
+            fsx_simconnect.MapClientEventToSimEvent(EVENT_ID.EVENT_TIME_DAY_SET, "ZULU_DAY_SET")
+            fsx_simconnect.MapClientEventToSimEvent(EVENT_ID.EVENT_TIME_HOUR_SET, "ZULU_HOURS_SET")
+            fsx_simconnect.MapClientEventToSimEvent(EVENT_ID.EVENT_TIME_MINUTE_SET, "ZULU_MINUTES_SET")
         End If
     End Sub
 
@@ -359,6 +363,9 @@ Public Class SimConnect_Main
         RaiseEvent sendSimconnectMessage("Connection Successful...")
         ' The timer runs only when ManualRecieve is False.
         If ManualRecieve = False Then mTimer.Start()
+        If CustomModeRequired Then mSimconnectWx.SetModeCustom(fsx_simconnect)
+        If mMapAircraftEvents Then MapAircraftEvents()
+        MapEvents()
 
         SetupMenu()
         IsConnected = True
@@ -577,16 +584,16 @@ Public Class SimConnect_Main
 
     ' Read the menu hotkey from the settings file, if present
     Private Sub RegsterMenuInput()
-        Dim settingsFile As String = System.IO.Path.Combine(mLoggingPath, "")
+        Dim settingsFile As String = System.IO.Path.Combine(mLoggingPath, "settings.ini")
         Dim fileNum As Integer = FreeFile()
         If File.Exists(settingsFile) Then
             Try
                 FileOpen(fileNum, settingsFile, OpenMode.Input, OpenAccess.Read, OpenShare.Shared, -1)
-                ' The first line that splits on '=' into exactly two parts supplies InputCommand.
+                ' The first MenuHotkey line that splits on '=' into exactly two parts supplies InputCommand.
                 ' If the file is missing or reading fails, the default in InputCommand stays.
                 Do While Not EOF(fileNum)
                     Dim line As String = LineInput(fileNum)
-                    If line IsNot Nothing AndAlso line.Length > 1 AndAlso line.Contains("") Then
+                    If line IsNot Nothing AndAlso line.Length > 1 AndAlso line.Contains("MenuHotkey") Then
                         Dim parts As String() = line.Split("="c)
                         If parts.Length = 2 Then
                             InputCommand = parts(1)
@@ -966,6 +973,14 @@ Public Class SimConnect_Main
     End Sub
 
     Private Sub mSimconnectComms_sendData(ByVal value As String) Handles mSimconnectComms.sendData
+        RaiseEvent sendSimconnectMessage(value)
+    End Sub
+
+    Private Sub mSimconnectWx_sendData(ByVal value As String) Handles mSimconnectWx.sendData
+        RaiseEvent sendSimconnectMessage(value)
+    End Sub
+
+    Private Sub mSimconnectOtherAicraft_sendData(ByVal value As String) Handles mSimconnectOtherAicraft.sendData
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 

@@ -123,8 +123,8 @@ Public Class SimConnect_Wx_Main
     End Sub
 
     Friend Sub RegisterWeatherDefinition(ByVal fsx_simconnect As SimConnect)
-        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.AmbientWind, "AMBIENT WIND DIRECTION", "Degrees", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
-        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.AmbientWind, "AMBIENT WIND DIRECTION", "Feet", SIMCONNECT_DATATYPE.FLOAT64, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.AmbientWind, "AMBIENT WIND DIRECTION", "Degrees", SIMCONNECT_DATATYPE.INT32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
+        fsx_simconnect.AddToDataDefinition(SimConnectEnums.DEFINITIONS.AmbientWind, "AMBIENT WIND VELOCITY", "knots", SIMCONNECT_DATATYPE.INT32, 0.0F, SimConnect.SIMCONNECT_UNUSED)
         fsx_simconnect.RegisterDataDefineStruct(Of SimConnectStructs.AmbientWindData)(SimConnectEnums.DEFINITIONS.AmbientWind)
     End Sub
 

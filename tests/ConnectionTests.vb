@@ -40,6 +40,28 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub TimerDeliversDataWithoutManualReceive()
+        Main.connect(False, False, False)
+        Main.Recieve()
+        Simulator.SetVar("TITLE", "Delivered by the timer")
+
+        Dim until As Date = Date.Now.AddSeconds(10)
+        Do While General.title <> "Delivered by the timer" AndAlso Date.Now < until
+            Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+
+        Assert.Equal("Delivered by the timer", General.title)
+    End Sub
+
+    <Fact>
+    Public Sub CustomModeRequestSetsCustomWeather()
+        Connect(customMode:=True)
+
+        Assert.Equal("Custom", Simulator.WeatherMode)
+    End Sub
+
+    <Fact>
     Public Sub QuitReportsDisconnected()
         Connect()
 

@@ -37,6 +37,57 @@ Public Class EventTests
     End Sub
 
     <Fact>
+    Public Sub MappedAircraftEventsAndTimeReachTheSim()
+        Connect(mapAircraftEvents:=True)
+
+        Main.SendEvents(0)
+        Main.SendEvents(11)
+        Main.SendTime(0)
+        Main.MaualReceive()
+
+        Assert.Equal({"ENGINE1_FAILURE 0", "JETWAY 0", "REFRESH_SCENERY 0"}, SimEvents())
+        Assert.DoesNotContain(Messages, Function(m) m.StartsWith("Exception Error"))
+    End Sub
+
+    <Fact>
+    Public Sub UnmappedAircraftEventGivesUnrecognizedId()
+        Connect()
+
+        Main.SendEvents(0)
+        Main.MaualReceive()
+
+        Assert.Empty(Simulator.Events)
+        Assert.Equal("Exception Error: Unrecognized ID", Messages.Last())
+    End Sub
+
+    <Fact>
+    Public Sub MenuHotkeyComesFromTheSettingsFile()
+        IO.File.WriteAllLines(IO.Path.Combine(LoggingPath, "settings.ini"), {"Volume=3", "MenuHotkey=KEY_F9+CTRL_L"})
+        Connect()
+        Raised.Clear()
+
+        Simulator.PressKeys("KEY_F9+CTRL_L")
+        Main.MaualReceive()
+        Assert.Equal({"MenuRequest", "MenuRequest"}, Raised)
+
+        Raised.Clear()
+        Simulator.PressKeys("KEY_MENU_2+ALT_L")
+        Main.MaualReceive()
+        Assert.Empty(Raised)
+    End Sub
+
+    <Fact>
+    Public Sub MenuHotkeyDefaultsWithoutSettingsFile()
+        Connect()
+        Raised.Clear()
+
+        Simulator.PressKeys("KEY_MENU_2+ALT_L")
+        Main.MaualReceive()
+
+        Assert.Equal({"MenuRequest", "MenuRequest"}, Raised)
+    End Sub
+
+    <Fact>
     Public Sub PrintAndScrollMessagesAreShown()
         Connect()
 

@@ -16,6 +16,16 @@ Public Class WeatherTests
     End Sub
 
     <Fact>
+    Public Sub MissingMetarIsNotSent()
+        Connect()
+
+        Main.SendWeather(Nothing)
+
+        Assert.Equal(" Empty METAR string, not sending.", Messages.Last())
+        Assert.Empty(Simulator.Observations)
+    End Sub
+
+    <Fact>
     Public Sub UnknownStationGivesException()
         Connect()
 
