@@ -151,6 +151,8 @@ Public Class SimConnect_Main
                 CustomModeRequired = CustomModeReq
                 ManualRecieve = manualReceive
                 mMapAircraftEvents = mapAircraftEvents
+                ' The timer runs only when ManualRecieve is False.
+                If ManualRecieve = False Then mTimer.Start()
             Else
                 ' Control passes straight to the Catch below, so calling connect while a session
                 ' exists closes and disposes that session instead of keeping it.
@@ -361,8 +363,6 @@ Public Class SimConnect_Main
     ' request is returning the same type of record
     Private Sub Recieve_Open(ByVal sender As Microsoft.FlightSimulator.SimConnect.SimConnect, ByVal data As SIMCONNECT_RECV_OPEN)
         RaiseEvent sendSimconnectMessage("Connection Successful...")
-        ' The timer runs only when ManualRecieve is False.
-        If ManualRecieve = False Then mTimer.Start()
         If CustomModeRequired Then mSimconnectWx.SetModeCustom(fsx_simconnect)
         If mMapAircraftEvents Then MapAircraftEvents()
         MapEvents()

@@ -42,7 +42,6 @@ Public Class ConnectionTests
     <Fact>
     Public Sub TimerDeliversDataWithoutManualReceive()
         Main.connect(False, False, False)
-        Main.Recieve()
         Simulator.SetVar("TITLE", "Delivered by the timer")
 
         Dim until As Date = Date.Now.AddSeconds(10)
