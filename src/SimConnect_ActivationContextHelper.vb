@@ -22,16 +22,16 @@ Public Class SimConnect_ActivationContextHelper
     Private _activationContextHandle As IntPtr = IntPtr.Zero
     Private disposed As Boolean = False
 
-    <DllImport("KERNEL32")> _
+    <DllImport("KERNEL32", SetLastError:=True)> _
    Private Shared Function CreateActCtx(ByRef actctx As ACTCTX) As IntPtr
     End Function
 
-    <DllImport("KERNEL32")> _
-   Private Shared Function ActivateActCtx(ByVal hActCtx As IntPtr, ByRef lpCookie As UInt32) As Boolean
+    <DllImport("KERNEL32", SetLastError:=True)> _
+   Private Shared Function ActivateActCtx(ByVal hActCtx As IntPtr, ByRef lpCookie As IntPtr) As Boolean
     End Function
 
-    <DllImport("KERNEL32")> _
-   Private Shared Function DeactivateActCtx(ByVal dwFlags As UInt32, ByVal lpCookie As UInt32) As Boolean
+    <DllImport("KERNEL32", SetLastError:=True)> _
+   Private Shared Function DeactivateActCtx(ByVal dwFlags As UInt32, ByVal lpCookie As IntPtr) As Boolean
     End Function
 
     <DllImport("KERNEL32")> _
@@ -53,7 +53,7 @@ Public Class SimConnect_ActivationContextHelper
 
     Public Sub Clear()
         ' A zero handle means no context is held, so calling Clear repeatedly does nothing.
-        If _activationContextHandle.ToInt32() <> 0 Then
+        If _activationContextHandle <> IntPtr.Zero Then
             ReleaseActCtx(_activationContextHandle)
             _activationContextHandle = IntPtr.Zero
         End If
@@ -81,6 +81,12 @@ Public Class SimConnect_ActivationContextHelper
 
         Try
             _activationContextHandle = CreateActCtx(actCtx)
+            ' On failure CreateActCtx returns INVALID_HANDLE_VALUE (-1) instead of throwing.
+            If _activationContextHandle = New IntPtr(-1) Then
+                dwError = CUInt(Marshal.GetLastWin32Error())
+                _activationContextHandle = IntPtr.Zero
+                Return False
+            End If
             Return True
         Catch ex As Exception
             Return False
@@ -90,7 +96,7 @@ Public Class SimConnect_ActivationContextHelper
     Public Function ActivateContext(ByRef dwError As UInt32) As IntPtr
         Dim _ulpCookie As IntPtr = IntPtr.Zero
         Try
-            ActivateActCtx(_activationContextHandle, _ulpCookie)
+            If Not ActivateActCtx(_activationContextHandle, _ulpCookie) Then dwError = CUInt(Marshal.GetLastWin32Error())
         Catch ex As Exception
 
         End Try
@@ -101,8 +107,9 @@ Public Class SimConnect_ActivationContextHelper
 
     Public Function DeactivateContext(ByVal cookie As IntPtr, ByRef dwError As UInt32) As Boolean
         Try
-            DeactivateActCtx(0, cookie)
-            Return True
+            If DeactivateActCtx(0, cookie) Then Return True
+            dwError = CUInt(Marshal.GetLastWin32Error())
+            Return False
         Catch ex As Exception
             Return False
         End Try

@@ -13,7 +13,7 @@ Public Class SimConnect_Instruments
         simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "ADF RADIAL:1", "degrees", SIMCONNECT_DATATYPE.FLOAT32, Nothing, SimConnect.SIMCONNECT_UNUSED)
         simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "NAV OBS:1", "degrees", SIMCONNECT_DATATYPE.FLOAT32, Nothing, SimConnect.SIMCONNECT_UNUSED)
         simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "NAV OBS:2", "degrees", SIMCONNECT_DATATYPE.FLOAT32, Nothing, SimConnect.SIMCONNECT_UNUSED)
-        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "HSI STATION IDENT", "", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
+        simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "INDICATED ALTITUDE", "feet", SIMCONNECT_DATATYPE.FLOAT64, Nothing, SimConnect.SIMCONNECT_UNUSED)
         simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "NAV RELATIVE BEARING TO STATION:2", "radians", SIMCONNECT_DATATYPE.FLOAT32, Nothing, SimConnect.SIMCONNECT_UNUSED)
         simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "Nav Has Nav:2", "bool", SIMCONNECT_DATATYPE.INT32, Nothing, SimConnect.SIMCONNECT_UNUSED)
         simConnection.AddToDataDefinition(SimConnectEnums.DEFINITIONS.FlightDynamics, "NAV HAS DME:2", "bool", SIMCONNECT_DATATYPE.INT32, Nothing, SimConnect.SIMCONNECT_UNUSED)

@@ -634,7 +634,8 @@ Public Class SimConnect_Main
             Case EVENT_ID.EVENT_MENUPRESS
                 RaiseEvent MenuPress(CInt(data.dwData))
             Case EVENT_ID.EVENT_MENUHOTKEY
-                RaiseEvent MenuRequest()
+                ' Key-up (data 2) is skipped, so one press raises MenuRequest once.
+                If data.dwData <> 2 Then RaiseEvent MenuRequest()
         End Select
     End Sub
 

@@ -11,7 +11,7 @@ Public Class DataTests
         Simulator.SetVar("VERTICAL SPEED", 1.5)
         Simulator.SetVar("SIM ON GROUND", 7)
         Simulator.SetVar("ADF RADIAL:1", 90.0)
-        Simulator.SetVar("HSI STATION IDENT", 4500.0)
+        Simulator.SetVar("INDICATED ALTITUDE", 4500.0)
         Simulator.SetVar("PLANE LATITUDE", 47.25)
         Simulator.SetVar("PLANE LONGITUDE", 11.5)
         Simulator.SetVar("PLANE ALTITUDE", 600.0)
@@ -118,6 +118,13 @@ Public Class DataTests
         Main.SendRotationZ(New RotationZData With {.RotationZ = value}, wakeTurbulence)
         Return {"X", "Y", "Z"}.Select(Function(axis) CDbl(Simulator.GetVar("ROTATION VELOCITY BODY " & axis))).ToArray()
     End Function
+
+    <Fact>
+    Public Sub LightStatesAreSingleBitFlags()
+        For Each light As Integer In [Enum].GetValues(GetType(SimConnectEnums.LIGHT_STATES))
+            Assert.Equal(0, light And (light - 1))
+        Next
+    End Sub
 
     <Fact>
     Public Sub RotationIsHeldBackWhileItsControlIsDeflected()

@@ -68,7 +68,7 @@ Public Class EventTests
 
         Simulator.PressKeys("KEY_F9+CTRL_L")
         Main.MaualReceive()
-        Assert.Equal({"MenuRequest", "MenuRequest"}, Raised)
+        Assert.Equal({"MenuRequest"}, Raised)
 
         Raised.Clear()
         Simulator.PressKeys("KEY_MENU_2+ALT_L")
@@ -84,7 +84,7 @@ Public Class EventTests
         Simulator.PressKeys("KEY_MENU_2+ALT_L")
         Main.MaualReceive()
 
-        Assert.Equal({"MenuRequest", "MenuRequest"}, Raised)
+        Assert.Equal({"MenuRequest"}, Raised)
     End Sub
 
     <Fact>
