@@ -112,19 +112,19 @@ Public Class DataTests
         Assert.Equal({"270/15", "180/10"}, Ambient.Select(Function(a) a.AmbWindDir & "/" & a.AmbWindSpd))
     End Sub
 
-    Private Function Rotate(value As Double, wakeTurbulence As Boolean) As Double()
-        Main.SendRotationX(New RotationXData With {.RotationX = value}, wakeTurbulence)
-        Main.SendRotationY(New RotationYData With {.RotationY = value}, wakeTurbulence)
-        Main.SendRotationZ(New RotationZData With {.RotationZ = value}, wakeTurbulence)
-        Return {"X", "Y", "Z"}.Select(Function(axis) CDbl(Simulator.GetVar("ROTATION VELOCITY BODY " & axis))).ToArray()
-    End Function
-
     <Fact>
     Public Sub LightStatesAreSingleBitFlags()
         For Each light As Integer In [Enum].GetValues(GetType(SimConnectEnums.LIGHT_STATES))
             Assert.Equal(0, light And (light - 1))
         Next
     End Sub
+
+    Private Function Rotate(value As Double, wakeTurbulence As Boolean) As Double()
+        Main.SendRotationX(New RotationXData With {.RotationX = value}, wakeTurbulence)
+        Main.SendRotationY(New RotationYData With {.RotationY = value}, wakeTurbulence)
+        Main.SendRotationZ(New RotationZData With {.RotationZ = value}, wakeTurbulence)
+        Return {"X", "Y", "Z"}.Select(Function(axis) CDbl(Simulator.GetVar("ROTATION VELOCITY BODY " & axis))).ToArray()
+    End Function
 
     <Fact>
     Public Sub RotationIsHeldBackWhileItsControlIsDeflected()
