@@ -83,7 +83,7 @@ Public Class SimConnect_Main
         fsx_simconnect = Nothing
         mLoggingPath = loggingPath
         mAppCodeName = appCodeName
-        mTimer.Interval = 500
+        mTimer.Interval = VisualRefreshRate
     End Sub
 
 #Region "Client specific code for the timer"
@@ -875,9 +875,7 @@ Public Class SimConnect_Main
 
         fsx_simconnect.SetDataOnSimObject(DEFINITIONS.LocationStuct, SimConnect.SIMCONNECT_OBJECT_ID_USER, _
                                              SIMCONNECT_DATA_SET_FLAG.DEFAULT, CType(locStruct, Object))
-        ' The literal is typed Long because it exceeds Integer.MaxValue. It equals
-        ' UInteger.MaxValue, so CUInt does not overflow.
-        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, EVENT_ID.EVENT_PAUSE_ON, CUInt(4294967295L), GROUP_ID.GROUP3, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
+        fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, EVENT_ID.EVENT_PAUSE_ON, UInteger.MaxValue, GROUP_ID.GROUP3, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
 
     End Sub
 

@@ -43,9 +43,9 @@ Public Class SimConnect_OtherAircraft
 
 
         Try
-            ' &HC350 is 50,000 metres. Every aircraft within that radius of the user aircraft
+            ' 50000 is the radius in metres. Every aircraft within it of the user aircraft
             ' returns data tagged REQUEST_AIRCRAFT.
-            fsx_simconnect.RequestDataOnSimObjectType(SimConnectEnums.DATA_REQUESTS.REQUEST_AIRCRAFT, SimConnectEnums.DEFINITIONS.LocalAircraftConfig, &HC350, SIMCONNECT_SIMOBJECT_TYPE.AIRCRAFT)
+            fsx_simconnect.RequestDataOnSimObjectType(SimConnectEnums.DATA_REQUESTS.REQUEST_AIRCRAFT, SimConnectEnums.DEFINITIONS.LocalAircraftConfig, 50000, SIMCONNECT_SIMOBJECT_TYPE.AIRCRAFT)
         Catch ex As Exception
             ' Only exceptions whose message contains "assembly" in any case raise a message. All
             ' other exceptions are caught and dropped silently.
