@@ -141,7 +141,7 @@ Public Class SimConnect_Main
             If fsx_simconnect Is Nothing Then
                 ' No window handle is passed, so received messages are never dispatched by
                 ' themselves. They are processed only when Recieve calls ReceiveMessage.
-                fsx_simconnect = New Microsoft.FlightSimulator.SimConnect.SimConnect("DraroFenSimPanel Data", CType(0, IntPtr), CUInt(1042), Nothing, 0)
+                fsx_simconnect = New Microsoft.FlightSimulator.SimConnect.SimConnect("DraroFenSimPanel Data", IntPtr.Zero, 1042, Nothing, 0)
                 RaiseEvent sendSimconnectMessage("Connected to P3D!")
 
 
@@ -572,12 +572,12 @@ Public Class SimConnect_Main
         ' Key-down sends EVENT_MENUHOTKEY with data 1, and key-up sends the same event with data
         ' 2.
         fsx_simconnect.MapInputEventToClientEvent(INPUT_ID.INPUT0, InputCommand, _
-                                                  EVENT_ID.EVENT_MENUHOTKEY, CType(1, UInt32), _
-                                                  EVENT_ID.EVENT_MENUHOTKEY, CType(2, UInt32), True)
-        fsx_simconnect.SetInputGroupState(INPUT_ID.INPUT0, CType(1, UInt32))
+                                                  EVENT_ID.EVENT_MENUHOTKEY, 1, _
+                                                  EVENT_ID.EVENT_MENUHOTKEY, 2, True)
+        fsx_simconnect.SetInputGroupState(INPUT_ID.INPUT0, 1)
         ' The menu entry shows mAppCodeName. Choosing it sends EVENT_MENUREQUEST, which is raised
         ' as MenuRequest.
-        fsx_simconnect.MenuAddItem(mAppCodeName, EVENT_ID.EVENT_MENUREQUEST, CType(1, UInt32))
+        fsx_simconnect.MenuAddItem(mAppCodeName, EVENT_ID.EVENT_MENUREQUEST, 1)
         fsx_simconnect.SetInputGroupPriority(INPUT_ID.INPUT0, SimConnect.SIMCONNECT_GROUP_PRIORITY_HIGHEST)
 
     End Sub
@@ -748,10 +748,7 @@ Public Class SimConnect_Main
         If (Math.Abs(defaultAircraftControlsStruct.aileronLeftDeflection) <= 0.001) And _
             (Math.Abs(defaultAircraftControlsStruct.aileronRightDeflection) <= 0.001) Or _
             wakeTurbulence = True Then
-            Dim controls As RotationZData
-            controls = New RotationZData
-            controls = s10
-            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationZ, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, CType(controls, Object))
+            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationZ, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
         End If
     End Sub
 
@@ -759,28 +756,19 @@ Public Class SimConnect_Main
         ' Double.Epsilon is the smallest positive Double, so this passes only when the last
         ' reported elevator deflection is exactly zero, unless wakeTurbulence is set.
         If (Math.Abs(defaultAircraftControlsStruct.elevatorDeflection - 0.0) <= Double.Epsilon) Or wakeTurbulence = True Then
-            Dim controls As RotationXData
-            controls = New RotationXData
-            controls = s10
-            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationX, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, CType(controls, Object))
+            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationX, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
         End If
     End Sub
 
     Public Sub SendRotationY(ByVal s10 As RotationYData, ByVal wakeTurbulence As Boolean)
         ' Same exact-zero test as SendRotationX, applied to the rudder.
         If Math.Abs(defaultAircraftControlsStruct.rudderDeflection - 0.0) <= Double.Epsilon Or wakeTurbulence = True Then
-            Dim controls As RotationYData
-            controls = New RotationYData
-            controls = s10
-            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationY, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, CType(controls, Object))
+            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationY, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
         End If
     End Sub
 
     Public Sub SendCameraMove(ByVal s10 As PositionDeltaData)
-        Dim fpstruct As PositionDeltaData
-        fpstruct = New PositionDeltaData
-        fpstruct = s10
-        fsx_simconnect.CameraSetRelative6DOF(fpstruct.DeltaX, fpstruct.DeltaY, fpstruct.DeltaZ, fpstruct.RotationX, fpstruct.RotationY, fpstruct.RotationZ)
+        fsx_simconnect.CameraSetRelative6DOF(s10.DeltaX, s10.DeltaY, s10.DeltaZ, s10.RotationX, s10.RotationY, s10.RotationZ)
     End Sub
 
 
@@ -838,7 +826,7 @@ Public Class SimConnect_Main
         ' fpm / 60 * 0.3048 turns feet per minute into metres per second, used for both core and
         ' sink rate: 600 fpm gives 10 ft/s, about 3.05 m/s. The height is upperalt - basealt, and
         ' the later sizes scale from range, so range 1000 gives 800 and 100.
-        fsx_simconnect.WeatherCreateThermal(DATA_REQUESTS.REQUEST_SENDTHERMAL, lat, lon, basealt, range, CSng(upperalt - basealt), CSng(fpm / 60 * 0.3048F), 0.1F, CSng(fpm / 60 * 0.3048F), 0.3F, CSng(range * 0.8F), 0.1F, CSng(range * 0.1F), 0.1F)
+        fsx_simconnect.WeatherCreateThermal(DATA_REQUESTS.REQUEST_SENDTHERMAL, lat, lon, basealt, range, CSng(upperalt - basealt), CSng(fpm / 60 * 0.3048F), 0.1F, CSng(fpm / 60 * 0.3048F), 0.3F, range * 0.8F, 0.1F, range * 0.1F, 0.1F)
     End Sub
 
 
@@ -874,7 +862,7 @@ Public Class SimConnect_Main
         End If
 
         fsx_simconnect.SetDataOnSimObject(DEFINITIONS.LocationStuct, SimConnect.SIMCONNECT_OBJECT_ID_USER, _
-                                             SIMCONNECT_DATA_SET_FLAG.DEFAULT, CType(locStruct, Object))
+                                             SIMCONNECT_DATA_SET_FLAG.DEFAULT, locStruct)
         fsx_simconnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, EVENT_ID.EVENT_PAUSE_ON, UInteger.MaxValue, GROUP_ID.GROUP3, SIMCONNECT_EVENT_FLAG.GROUPID_IS_PRIORITY)
 
     End Sub
