@@ -13,7 +13,7 @@ Public Class SimConnect_ActivationContextHelper
         Public cbSize As Int32
         Public dwFlags As UInt32
         Public lpSource As String
-        Public wProcessorSArchitecture As UInt16
+        Public wProcessorArchitecture As UInt16
         Public wLangId As UInt16
         Public lpAssemblyDirectory As String
         Public lpResourceName As String
@@ -59,7 +59,7 @@ Public Class SimConnect_ActivationContextHelper
         End If
     End Sub
 
-    Public Sub ActivationContextHelper()
+    Public Sub New()
         _activationContextHandle = IntPtr.Zero
     End Sub
 
@@ -94,15 +94,15 @@ Public Class SimConnect_ActivationContextHelper
     End Function
 
     Public Function ActivateContext(ByRef dwError As UInt32) As IntPtr
-        Dim _ulpCookie As IntPtr = IntPtr.Zero
+        Dim cookie As IntPtr = IntPtr.Zero
         Try
-            If Not ActivateActCtx(_activationContextHandle, _ulpCookie) Then dwError = CUInt(Marshal.GetLastWin32Error())
+            If Not ActivateActCtx(_activationContextHandle, cookie) Then dwError = CUInt(Marshal.GetLastWin32Error())
         Catch ex As Exception
 
         End Try
         ' The cookie must be passed to DeactivateContext on the same thread. Activations are
         ' undone in reverse order.
-        Return _ulpCookie
+        Return cookie
     End Function
 
     Public Function DeactivateContext(ByVal cookie As IntPtr, ByRef dwError As UInt32) As Boolean
