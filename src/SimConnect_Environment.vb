@@ -61,13 +61,13 @@ Public Class SimConnect_Environment
     ''' Asks for an interpolated weather observation at the given latitude, longitude and altitude.
     ''' The reply arrives later under REQUEST_WEATHER, not from this call.
     ''' </summary>
-    Friend Sub RequestWeatherObservation(ByVal sCon As Microsoft.FlightSimulator.SimConnect.SimConnect, minLatitude As Single, minLongitude As Single, minAlt As Single)
+    Friend Sub RequestWeatherObservation(ByVal sCon As Microsoft.FlightSimulator.SimConnect.SimConnect, latitude As Single, longitude As Single, altitude As Single)
         Try
             ' For Single, Nothing compares as 0. A latitude or longitude of exactly 0 therefore
             ' skips the request and raises no message. And evaluates both sides, which is harmless
             ' here.
-            If Not (minLatitude = Nothing) And Not (minLongitude = Nothing) Then
-                sCon.WeatherRequestInterpolatedObservation(SimConnectEnums.DATA_REQUESTS.REQUEST_WEATHER, minLatitude, minLongitude, minAlt)
+            If Not (latitude = Nothing) And Not (longitude = Nothing) Then
+                sCon.WeatherRequestInterpolatedObservation(SimConnectEnums.DATA_REQUESTS.REQUEST_WEATHER, latitude, longitude, altitude)
                 ' This is raised as soon as the call returns, before any observation has arrived.
                 RaiseEvent sendData("Requested weather")
             End If

@@ -23,7 +23,7 @@ Public Class SimConnect_Main
     Private WithEvents mSimconnectEnvironment As New SimConnect_Environment
     Private WithEvents mSimconnectWx As New SimConnect_Wx_Main
     Private WithEvents mSimconnectComms As New SimConnect_Comms
-    Private WithEvents mSimconnectOtherAicraft As New SimConnect_OtherAircraft
+    Private WithEvents mSimconnectOtherAircraft As New SimConnect_OtherAircraft
 
     Private LVLatitude As Single = 0.0F
     Private LVLongitude As Single = 0.0F
@@ -75,7 +75,7 @@ Public Class SimConnect_Main
     Private defaultAircraftControlsStruct As ControlDeflectionData
 
     ''' <summary>
-    ''' Default menu hotkey. RegsterMenuInput may replace it from the settings file before SetupMenu
+    ''' Default menu hotkey. RegisterMenuInput may replace it from the settings file before SetupMenu
     ''' maps it.
     ''' </summary>
     Private InputCommand As String = "KEY_MENU_2+ALT_L"
@@ -97,7 +97,7 @@ Public Class SimConnect_Main
 #Region "Connection Code"
     Private Sub GetInstallations()
         Dim folder As String = Nothing
-        Dim major As Integer = 0
+        Dim highestBuild As Integer = 0
 
         Dim di As New DirectoryInfo(Environment.GetEnvironmentVariable("ProgramFiles") + "\Lockheed Martin\Prepar3D v5\")
         For Each di2 As DirectoryInfo In di.GetDirectories()
@@ -110,14 +110,14 @@ Public Class SimConnect_Main
                 ' Keeps the text before any "(" and takes the third dot-separated field as the
                 ' build number; for the version in the comment above, that is 10340. The folder
                 ' with the highest build wins, and on a tie the first one scanned stays.
-                Dim p3v As String() = fsxver.Split("("c)
-                titleString = p3v(0).Trim
-                Dim buildVer As String() = titleString.Split("."c)
+                Dim versionParts As String() = fsxver.Split("("c)
+                titleString = versionParts(0).Trim
+                Dim versionFields As String() = titleString.Split("."c)
                 ' Fewer than three fields, or a non-numeric third field, throws here.
                 ' GetVersionInfo above throws FileNotFoundException when Prepar3D.exe is missing.
-                Dim subp3v As Integer = CInt(buildVer(2))
-                If major < subp3v Then
-                    major = subp3v
+                Dim build As Integer = CInt(versionFields(2))
+                If highestBuild < build Then
+                    highestBuild = build
                     folder = path
                 End If
             End If
@@ -202,7 +202,7 @@ Public Class SimConnect_Main
         mSimconnectEnvironment.DefineEnvironmentData(fsx_simconnect)
         mSimconnectComms.DefineCommsData(fsx_simconnect)
         ' Only defined here; the matching request is made on demand by Request_LocalAC.
-        mSimconnectOtherAicraft.RegisterDataDefinitions(fsx_simconnect)
+        mSimconnectOtherAircraft.RegisterDataDefinitions(fsx_simconnect)
 
         'Events
         fsx_simconnect.SubscribeToSystemEvent(EVENT_ID.EVENT_PAUSED, "Paused")
@@ -494,20 +494,20 @@ Public Class SimConnect_Main
                     RaiseEvent simConnected(IsConnected)
                 End If
             Case DATA_REQUESTS.REQUEST_INSTRUMENTS
-                Dim struct3 As FlightDynamicsData = CType(data.dwData(0), FlightDynamicsData)
-                RaiseEvent sendInstrumentData(struct3)
-                LVAltitude = CType(struct3.indicatedAltitude, Single)
+                Dim instruments As FlightDynamicsData = CType(data.dwData(0), FlightDynamicsData)
+                RaiseEvent sendInstrumentData(instruments)
+                LVAltitude = CType(instruments.indicatedAltitude, Single)
 
             Case DATA_REQUESTS.REQUEST_ENVIRONMENT
-                Dim struct5 As SimObjectPositionData = CType(data.dwData(0), SimObjectPositionData)
-                RaiseEvent sendEnvironmentData(struct5)
+                Dim environment As SimObjectPositionData = CType(data.dwData(0), SimObjectPositionData)
+                RaiseEvent sendEnvironmentData(environment)
                 ' Position and altitude are cached here as Single.
-                LVLatitude = CType(struct5.latitude, Single)
-                LVLongitude = CType(struct5.longitude, Single)
+                LVLatitude = CType(environment.latitude, Single)
+                LVLongitude = CType(environment.longitude, Single)
 
             Case DATA_REQUESTS.REQUEST_COMMS
-                Dim struct9 As ComRadiosData = CType(data.dwData(0), ComRadiosData)
-                RaiseEvent sendCommsData(struct9)
+                Dim comms As ComRadiosData = CType(data.dwData(0), ComRadiosData)
+                RaiseEvent sendCommsData(comms)
 
 
             Case DATA_REQUESTS.REQUEST_CONTROLS
@@ -565,7 +565,7 @@ Public Class SimConnect_Main
     Private Sub SetupMenu()
 
         ' Must run before MapInputEventToClientEvent, because it may replace InputCommand.
-        RegsterMenuInput()
+        RegisterMenuInput()
         fsx_simconnect.MapClientEventToSimEvent(EVENT_ID.EVENT_MENUHOTKEY, "MENU_ITEM_SELECT_2")
         fsx_simconnect.AddClientEventToNotificationGroup(GROUP_ID.GROUP0, EVENT_ID.EVENT_MENUHOTKEY, True)
         fsx_simconnect.SetNotificationGroupPriority(GROUP_ID.GROUP0, SimConnect.SIMCONNECT_GROUP_PRIORITY_STANDARD)
@@ -583,7 +583,7 @@ Public Class SimConnect_Main
     End Sub
 
     ' Read the menu hotkey from the settings file, if present
-    Private Sub RegsterMenuInput()
+    Private Sub RegisterMenuInput()
         Dim settingsFile As String = System.IO.Path.Combine(mLoggingPath, "settings.ini")
         Dim fileNum As Integer = FreeFile()
         If File.Exists(settingsFile) Then
@@ -703,72 +703,72 @@ Public Class SimConnect_Main
     ''' Decodes the lightsStates bit mask into the ten light flags. Bit order from 0 is nav, beacon,
     ''' landing, taxi, strobe, panel, recognition, wing, logo, cabin.
     ''' </summary>
-    Private Sub MapPayloadStations(ByRef struct2 As LightsData)
+    Private Sub MapLightStates(ByRef lights As LightsData)
         Dim statArray As Integer() = New Integer(9) {}
-        DisableLights(struct2)
-        Dim d As Long = struct2.lightsStates
+        DisableLights(lights)
+        Dim d As Long = lights.lightsStates
         For k As Integer = 0 To statArray.Length - 1 Step 1
             ' Isolates bit k as 0 or 1. For lightsStates = 5 (binary 101), bits 0 and 2 are set,
             ' so navOn and landingOn become True and the rest False.
             statArray(k) = CInt((d And CLng(Math.Pow(2, k))) / Math.Pow(2, k))
         Next
-        struct2.navOn = statArray(0) <> 0
+        lights.navOn = statArray(0) <> 0
 
-        struct2.beaconOn = statArray(1) <> 0
-        struct2.landingOn = statArray(2) <> 0
-        struct2.taxiOn = statArray(3) <> 0
-        struct2.strobeOn = statArray(4) <> 0
-        struct2.panelOn = statArray(5) <> 0
-        struct2.recognitionOn = statArray(6) <> 0
-        struct2.wingOn = statArray(7) <> 0
-        struct2.logoOn = statArray(8) <> 0
-        struct2.cabinOn = statArray(9) <> 0
+        lights.beaconOn = statArray(1) <> 0
+        lights.landingOn = statArray(2) <> 0
+        lights.taxiOn = statArray(3) <> 0
+        lights.strobeOn = statArray(4) <> 0
+        lights.panelOn = statArray(5) <> 0
+        lights.recognitionOn = statArray(6) <> 0
+        lights.wingOn = statArray(7) <> 0
+        lights.logoOn = statArray(8) <> 0
+        lights.cabinOn = statArray(9) <> 0
     End Sub
 
-    Private Sub DisableLights(ByRef struct2 As LightsData)
-        struct2.beaconOn = False
-        struct2.cabinOn = False
-        struct2.landingOn = False
-        struct2.logoOn = False
-        struct2.navOn = False
-        struct2.panelOn = False
-        struct2.recognitionOn = False
-        struct2.strobeOn = False
-        struct2.taxiOn = False
-        struct2.wingOn = False
+    Private Sub DisableLights(ByRef lights As LightsData)
+        lights.beaconOn = False
+        lights.cabinOn = False
+        lights.landingOn = False
+        lights.logoOn = False
+        lights.navOn = False
+        lights.panelOn = False
+        lights.recognitionOn = False
+        lights.strobeOn = False
+        lights.taxiOn = False
+        lights.wingOn = False
     End Sub
 
     ''' <summary>
     ''' Call only while connected: fsx_simconnect is used without a Nothing check, as in the other
     ''' send methods of this region.
     ''' </summary>
-    Public Sub SendRotationZ(ByVal s10 As RotationZData, ByVal wakeTurbulence As Boolean)
+    Public Sub SendRotationZ(ByVal rotation As RotationZData, ByVal wakeTurbulence As Boolean)
         ' VB gives And higher precedence than Or, so this reads (both ailerons within 0.001) Or
         ' wakeTurbulence. With wakeTurbulence set, the data is always sent.
         If (Math.Abs(defaultAircraftControlsStruct.aileronLeftDeflection) <= 0.001) And _
             (Math.Abs(defaultAircraftControlsStruct.aileronRightDeflection) <= 0.001) Or _
             wakeTurbulence = True Then
-            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationZ, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
+            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationZ, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, rotation)
         End If
     End Sub
 
-    Public Sub SendRotationX(ByVal s10 As RotationXData, ByVal wakeTurbulence As Boolean)
+    Public Sub SendRotationX(ByVal rotation As RotationXData, ByVal wakeTurbulence As Boolean)
         ' Double.Epsilon is the smallest positive Double, so this passes only when the last
         ' reported elevator deflection is exactly zero, unless wakeTurbulence is set.
         If (Math.Abs(defaultAircraftControlsStruct.elevatorDeflection - 0.0) <= Double.Epsilon) Or wakeTurbulence = True Then
-            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationX, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
+            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationX, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, rotation)
         End If
     End Sub
 
-    Public Sub SendRotationY(ByVal s10 As RotationYData, ByVal wakeTurbulence As Boolean)
+    Public Sub SendRotationY(ByVal rotation As RotationYData, ByVal wakeTurbulence As Boolean)
         ' Same exact-zero test as SendRotationX, applied to the rudder.
         If Math.Abs(defaultAircraftControlsStruct.rudderDeflection - 0.0) <= Double.Epsilon Or wakeTurbulence = True Then
-            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationY, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, s10)
+            fsx_simconnect.SetDataOnSimObject(DEFINITIONS.RotationY, SimConnect.SIMCONNECT_OBJECT_ID_USER, SIMCONNECT_DATA_SET_FLAG.DEFAULT, rotation)
         End If
     End Sub
 
-    Public Sub SendCameraMove(ByVal s10 As PositionDeltaData)
-        fsx_simconnect.CameraSetRelative6DOF(s10.DeltaX, s10.DeltaY, s10.DeltaZ, s10.RotationX, s10.RotationY, s10.RotationZ)
+    Public Sub SendCameraMove(ByVal delta As PositionDeltaData)
+        fsx_simconnect.CameraSetRelative6DOF(delta.DeltaX, delta.DeltaY, delta.DeltaZ, delta.RotationX, delta.RotationY, delta.RotationZ)
     End Sub
 
 
@@ -868,7 +868,7 @@ Public Class SimConnect_Main
     End Sub
 
     Public Sub Request_LocalAC()
-        mSimconnectOtherAicraft.RequestAircraftData(fsx_simconnect)
+        mSimconnectOtherAircraft.RequestAircraftData(fsx_simconnect)
     End Sub
 
     Public Sub Request_Ambient()
@@ -967,7 +967,7 @@ Public Class SimConnect_Main
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 
-    Private Sub mSimconnectOtherAicraft_sendData(ByVal value As String) Handles mSimconnectOtherAicraft.sendData
+    Private Sub mSimconnectOtherAircraft_sendData(ByVal value As String) Handles mSimconnectOtherAircraft.sendData
         RaiseEvent sendSimconnectMessage(value)
     End Sub
 
